@@ -5,7 +5,7 @@ Module mainModule
     Public isDebug As Boolean = False
     Public windir As String = Environment.ExpandEnvironmentVariables("%windir%")
     Public appDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\" + Application.CompanyName + "\" + Application.ProductName
-    Public tempFolder As String = appDataFolder + "\eHelpInstall"
+    Public tempFolder As String = appDataFolder + "\eHelpInstall\"
     Public OEMFolder As String = ""
     Public oemCorporateStr As String = "OEM"
     Public sessionState As Integer = 0
@@ -23,6 +23,7 @@ Module mainModule
     Public Sub main()
         Dim skipBackupCheck As Boolean
         Dim waitTimeout As Integer = 10
+        OEMFolder = windir + "\Help\" + oemCorporateStr + "\"
 
         ' Only the argument at index waitArgument is read. "/wait:30" gives 30 seconds and "/wait"
         ' gives 0 (no limit). A non-numeric value, or a bare "/wait:", keeps the default of 10.
@@ -341,11 +342,11 @@ Module mainModule
 
         For Each dir In System.IO.Directory.GetDirectories(OEMFolder)
             If isProgressPopup Then Application.DoEvents()
-            dir = dir.Substring(dir.LastIndexOf("\") + 1)
+            dir = System.IO.Path.GetFileName(dir)
             If dir.ToLower.EndsWith("scripts") Then
                 For Each file In System.IO.Directory.GetFiles(OEMFolder + dir)
                     hasScripts = True
-                    file = file.Substring(file.LastIndexOf("\") + 1)
+                    file = System.IO.Path.GetFileName(file)
                     Try
                         System.IO.File.Copy(OEMFolder + dir + "\" + file, scriptsFolder + file, True)
                     Catch ex As Exception
@@ -367,7 +368,7 @@ Module mainModule
                     hasContent = True
                 End If
                 For Each file In System.IO.Directory.GetFiles(OEMFolder + dir)
-                    file = file.Substring(file.LastIndexOf("\") + 1)
+                    file = System.IO.Path.GetFileName(file)
                     Dim ext As String = file.Substring(file.Length - 4).ToLower
                     ' If canHandle copied to content folder, otherwise copy to misc
                     subFolder = contentFolder + dir
@@ -441,9 +442,9 @@ Module mainModule
         Dim file As String
         For Each dir In System.IO.Directory.GetDirectories(backupFolder)
             If isProgressPopup Then Application.DoEvents()
-            dir = dir.Substring(dir.LastIndexOf("\") + 1)
+            dir = System.IO.Path.GetFileName(dir)
             For Each file In System.IO.Directory.GetFiles(backupFolder + dir)
-                file = file.Substring(file.LastIndexOf("\") + 1)
+                file = System.IO.Path.GetFileName(file)
                 If Not System.IO.Directory.Exists(OEMFolder + dir) Then
                     If rollback Then
                         Try
@@ -503,7 +504,7 @@ Module mainModule
             If Not createFolder(scriptsDestination) Then Return False
             If isDebug Then debugMessage("restoreBackedupFiles: restoring scripts folder from " + scriptsFolder)
             For Each file In System.IO.Directory.GetFiles(scriptsFolder)
-                file = file.Substring(file.LastIndexOf("\") + 1)
+                file = System.IO.Path.GetFileName(file)
                 Try
                     System.IO.File.Copy(scriptsFolder + file, scriptsDestination + file, True)
                 Catch ex As Exception
@@ -889,7 +890,7 @@ Module mainModule
         If isDebug Then debugMessage("updateVistaContent: enter")
         Dim toReturn As Boolean = True
         For Each folder As String In System.IO.Directory.GetDirectories(OEMFolder)
-            folder = folder.Substring(folder.LastIndexOf("\") + 1)
+            folder = System.IO.Path.GetFileName(folder)
             If folder.Length = 5 AndAlso folder.Substring(2, 1) = "-" Then
                 Dim regKey As RegistryKey = Nothing
                 Try
@@ -906,7 +907,7 @@ Module mainModule
                     For Each f As String In System.IO.Directory.GetFiles(OEMFolder + folder)
                         Dim title As String
                         Dim ext As String
-                        f = f.Substring(f.LastIndexOf("\") + 1)
+                        f = System.IO.Path.GetFileName(f)
                         ' Uses the text before the last dot, so "Guide.v2.h1s" gives title
                         ' "Guide.v2".
                         title = f.Substring(0, f.LastIndexOf("."))
