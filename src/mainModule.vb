@@ -369,7 +369,7 @@ Module mainModule
                 End If
                 For Each file In System.IO.Directory.GetFiles(OEMFolder + dir)
                     file = System.IO.Path.GetFileName(file)
-                    Dim ext As String = file.Substring(file.Length - 4).ToLower
+                    Dim ext As String = System.IO.Path.GetExtension(file).ToLower
                     ' If canHandle copied to content folder, otherwise copy to misc
                     subFolder = contentFolder + dir
                     If Not canHandle Then
@@ -440,6 +440,7 @@ Module mainModule
     Private Function restoreFolder(ByVal backupFolder As String, ByVal rollback As Boolean) As Boolean
         Dim dir As String
         Dim file As String
+        If Not System.IO.Directory.Exists(backupFolder) Then Return True
         For Each dir In System.IO.Directory.GetDirectories(backupFolder)
             If isProgressPopup Then Application.DoEvents()
             dir = System.IO.Path.GetFileName(dir)
@@ -715,8 +716,8 @@ Module mainModule
                             If isDebug Then debugMessage("stopTrustedInstaller: TrustedInstaller could not be stopped. Returning false after waiting for " + wait.ToString + " seconds")
                             Exit While
                         End If
-                        ' net.exe failed but we can still wait. (Let's sleep for 1/10th of the configured wait by dividing by 10 and multiplying by 1000.
-                        System.Threading.Thread.Sleep(wait \ 10 * 1000)
+                        ' net.exe failed but we can still wait. (Let's sleep for 1/10th of the configured wait by multiplying by 1000 and dividing by 10.
+                        System.Threading.Thread.Sleep(wait * 1000 \ 10)
                     Else
                         ' net.exe failed but wait was not passed. Let's sleep for 10 seconds and attempt a shutdown again.
                         Threading.Thread.Sleep(10000)
@@ -809,8 +810,8 @@ Module mainModule
             sw.WriteLine("<oemHelpIns xmlns=""urn:schemas.microsoft.com:oemhelpins"">")
             sw.WriteLine("   <credentials domain="""" userName="""" password=""""/>")
             sw.WriteLine("   <content path=""" + contentSourceDir + "\\""/>")
-            sw.WriteLine("   <customization type=""home"" pageUrl=""" + homePageUrl + """ cssUrl=""" + homeCss + """/>")
-            sw.WriteLine("   <customization type=""escalation"" pageUrl=""" + escPageUrl + """ cssUrl=""" + escCss + """/>")
+            sw.WriteLine("   <customization type=""home"" pageUrl=""" + System.Security.SecurityElement.Escape(homePageUrl) + """ cssUrl=""" + System.Security.SecurityElement.Escape(homeCss) + """/>")
+            sw.WriteLine("   <customization type=""escalation"" pageUrl=""" + System.Security.SecurityElement.Escape(escPageUrl) + """ cssUrl=""" + System.Security.SecurityElement.Escape(escCss) + """/>")
             sw.WriteLine("</oemHelpIns>")
             sw.Close()
         Catch ex As Exception
@@ -874,9 +875,11 @@ Module mainModule
             Loop
             If proc.ExitCode <> 0 Then
                 If isDebug Then debugMessage("runReg: reg.exe exit code: " + proc.ExitCode.ToString)
+                Return False
             End If
         Catch ex As Exception
             If isDebug Then debugMessage("runReg: exception: " + ex.Message)
+            Return False
         End Try
         Return True
     End Function
@@ -910,8 +913,8 @@ Module mainModule
                         f = System.IO.Path.GetFileName(f)
                         ' Uses the text before the last dot, so "Guide.v2.h1s" gives title
                         ' "Guide.v2".
-                        title = f.Substring(0, f.LastIndexOf("."))
-                        ext = f.Substring(f.Length - 4).ToLower
+                        title = System.IO.Path.GetFileNameWithoutExtension(f)
+                        ext = System.IO.Path.GetExtension(f).ToLower
                         If ext = ".h1s" Then
                             regKey.SetValue(title, "")
                         End If

@@ -39,10 +39,12 @@ Public Class VistaTests
     End Sub
 
     <Fact>
-    Public Sub FileWithoutExtensionFailsWithMinus3AndLogsItWhenDebugIsOn()
-        WriteFile(oem + "en-US/README")
+    Public Sub KeyThatCannotBeCreatedFailsWithMinus3AndLogsItWhenDebugIsOn()
+        WriteFile(oem + "en-US/Guide.h1s")
         WriteFile(oem + "de-DE/Hilfe.h1s")
         WriteFile(namespaceKey + "values.xml", "<values><value name=""debug"" type=""string"">True</value></values>")
+        ' A file where the en-us key's folder should be, so the key cannot be created.
+        WriteFile(namespaceKey + "en-us")
         Dim log As String = "/usr/share/AlleDex/AlleDex/logs/AlleDex.log"
         Dim logged As Long = If(System.IO.File.Exists(log), New FileInfo(log).Length, 0)
 

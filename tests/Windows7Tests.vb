@@ -38,13 +38,15 @@ Public Class Windows7Tests
 
     <Fact>
     Public Sub RefreshReinstallsContentRestoresTheRestAndLeavesNoTrace()
-        Registry.LocalMachine.CreateSubKey(NamespaceKey + "\TopicProperties\mshelp://help/?id=home").SetValue("RedirectUrl", "http://oem.example/home")
+        Registry.LocalMachine.CreateSubKey(NamespaceKey + "\TopicProperties\mshelp://help/?id=home").SetValue("RedirectUrl", "http://oem.example/home?a=1&b=2")
         Registry.LocalMachine.CreateSubKey(NamespaceKey).SetValue("sessionStateStr", 1)
         CallMember("startSession")
 
         Assert.True(CallMember("backupOEMContent"))
         Dim helpConfig As String = System.IO.File.ReadAllText(windir + "/Help/HelpConfig.xml")
-        Assert.Contains("pageUrl=""http://oem.example/home""", helpConfig)
+        Dim config As New Xml.XmlDocument
+        config.LoadXml(helpConfig)
+        Assert.Equal("http://oem.example/home?a=1&b=2", config.GetElementsByTagName("customization")(0).Attributes("pageUrl").Value)
         Assert.Contains("<content path=""" + root + "\app\eHelpInstall\Content\", helpConfig)
         Assert.True(CallMember("removeFolder", oem, True))
         Assert.Empty(Directory.GetFileSystemEntries(oem))
@@ -62,6 +64,9 @@ Public Class Windows7Tests
 
     <Fact>
     Public Sub RollbackAfterDismFailurePutsTheBackupBack()
+        ' With no OEM subfolders nothing is backed up, and rollback has nothing to restore.
+        Assert.True(CallMember("rollback"))
+
         Assert.True(CallMember("backupOEMContent"))
         Assert.True(CallMember("removeFolder", oem, True))
         System.IO.File.Delete(windir + "/Help/HelpConfig.xml")
@@ -73,9 +78,12 @@ Public Class Windows7Tests
     End Sub
 
     <Fact>
-    Public Sub BackupFailsWhenNoFolderHoldsHelpContent()
-        Directory.Delete(oem + "en-US", True)
+    Public Sub BackupFailsWhenTheKeyExportFailsOrNoFolderHoldsHelpContent()
+        Registry.LocalMachine.DeleteSubKeyTree(NamespaceKey)
+        Assert.False(CallMember("backupOEMContent"))
 
+        Registry.LocalMachine.CreateSubKey(NamespaceKey).Close()
+        Directory.Delete(oem + "en-US", True)
         Assert.False(CallMember("backupOEMContent"))
     End Sub
 
