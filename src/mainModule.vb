@@ -610,10 +610,10 @@ Module mainModule
         Try
             Dim info As New ProcessStartInfo("DISM.exe")
             info.WindowStyle = ProcessWindowStyle.Hidden
-            Dim str As String = "OEM"
+            Dim featurePrefix As String = "OEM"
             ' Every value other than "Corporate" maps to the OEM feature name.
-            If oemCorporateStr = "Corporate" Then str = "Corporation"
-            info.Arguments = "/online /" + installParam + "-feature /featureName:" + str + "HelpCustomization"
+            If oemCorporateStr = "Corporate" Then featurePrefix = "Corporation"
+            info.Arguments = "/online /" + installParam + "-feature /featureName:" + featurePrefix + "HelpCustomization"
             If isDebug Then debugMessage("Running DISM.exe " + info.Arguments)
             Dim proc As Process = Process.Start(info)
             Do While Not proc.HasExited
@@ -838,7 +838,6 @@ Module mainModule
                         Dim fs = fi.OpenWrite()
                         Dim s = thisAsm.GetManifestResourceStream(resname)
                         Dim bytesRead As Integer
-                        Dim totalBytesRead As Integer = 0
                         ' VB array bounds are inclusive, so this buffer holds 4097 bytes.
                         Dim toRead(4096) As Byte
                         Dim bytesToRead As Integer = CInt(s.Length)
@@ -847,7 +846,6 @@ Module mainModule
                             fs.Write(toRead, 0, bytesRead)
                             ' A zero-byte read ends the loop even if s.Length promised more.
                             If bytesRead = 0 Then Exit Do
-                            totalBytesRead += bytesRead
                             bytesToRead -= bytesRead
                         Loop
                         fs.Close()
